@@ -141,7 +141,7 @@ Public Class InstantSendSMSC
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             MsgBox("Respnse:" & httpResponse.StatusDescription.ToString)
-            If httpResponse.ToString.Contains("AWAITED-DLR") Then
+            If New IO.StreamReader(httpResponse.GetResponseStream()).ReadToEnd().Contains("AWAITED-DLR") Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
