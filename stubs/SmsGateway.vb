@@ -10,16 +10,7 @@ Public Class SmsGateway
     Public Shared ReadOnly Sent As New List(Of SentSms)
 
     Public Shared Sub Start(Port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, Port)
-        listener.Start()
-        Dim t As New Threading.Thread(Sub()
-                                          Do
-                                              Dim client = listener.AcceptTcpClient()
-                                              Threading.ThreadPool.QueueUserWorkItem(Sub() Serve(client))
-                                          Loop
-                                      End Sub)
-        t.IsBackground = True
-        t.Start()
+        Listen(Port, AddressOf Serve)
     End Sub
 
     Private Shared Sub Serve(client As TcpClient)
@@ -46,8 +37,8 @@ Public Class SmsGateway
                     status = "200 OK" : body = "{""data"":[{""id"":""" & sms.Id & """,""status"":""AWAITED-DLR""}]}"
                 End If
             End If
-            Dim bytes = Text.Encoding.UTF8.GetBytes(body)
-            Dim head = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf & "Content-Type: application/json" & vbCrLf &
+            Dim bytes = Encoding.UTF8.GetBytes(body)
+            Dim head = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf &
                                                    "Content-Length: " & bytes.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
             stream.Write(head, 0, head.Length)
             stream.Write(bytes, 0, bytes.Length)
