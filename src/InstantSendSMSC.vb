@@ -6,7 +6,7 @@ Imports System.Net.Security
 
 Public Class InstantSendSMSC
 
-    Dim Conn As String = "Server=sqlserver.example,1433;DataBase=sms_azure;UID=<db-user>;PWD=<db-password>"
+    Dim Conn As String = Environment.GetEnvironmentVariable("SMS_CONN")
     Dim sqlCon As New SqlConnection
     Dim sqlCom As New SqlCommand
     Dim dt As New DataTable
@@ -46,7 +46,7 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
-            api_key = "<api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
@@ -79,7 +79,7 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
-            api_key = "<api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
@@ -107,7 +107,7 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
-            api_key = "<api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
@@ -135,12 +135,15 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://promo.chandnas.com"
-            api_key = "<promo-api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_PROMO_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("301992")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            MsgBox("Respnse:" & httpResponse.StatusDescription.ToString)
+            Try
+                MsgBox("Respnse:" & httpResponse.StatusDescription.ToString)
+            Catch ex As Exception
+            End Try
             If New IO.StreamReader(httpResponse.GetResponseStream()).ReadToEnd().Contains("AWAITED-DLR") Then
                 sendstatus = "2"
             Else
@@ -164,7 +167,7 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
-            api_key = "<api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("VALDERIX")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
@@ -192,7 +195,7 @@ Public Class InstantSendSMSC
         Dim Strstatus As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
-            api_key = "<api-key>"
+            api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)

@@ -2,7 +2,7 @@
 ' GET /api/v4/?method=sms&... for any host, keeps each SMS it accepts and answers with its id and AWAITED-DLR.
 
 Public Class SentSms
-    Public Id, Host, [To], Sender, TemplateID, Message As String
+    Public Id, Host, ApiKey, [To], Sender, TemplateID, Message As String
 End Class
 
 Public Class SmsGateway
@@ -28,7 +28,7 @@ Public Class SmsGateway
                    Not q("to").All(AddressOf Char.IsDigit) Then
                     status = "400 Bad Request" : body = "invalid request"
                 Else
-                    Dim sms As New SentSms With {.Host = url.Host, .[To] = q("to"), .Sender = q("sender"), .TemplateID = q("template_id"), .Message = q("message")}
+                    Dim sms As New SentSms With {.Host = url.Host, .ApiKey = q("api_key"), .[To] = q("to"), .Sender = q("sender"), .TemplateID = q("template_id"), .Message = q("message")}
                     SyncLock Sent
                         sms.Id = CStr(Sent.Count + 1)
                         Sent.Add(sms)

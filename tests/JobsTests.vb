@@ -1,6 +1,9 @@
 Public Class JobsTests
 
     Shared Sub New()
+        Environment.SetEnvironmentVariable("SMS_CONN", "Server=sqlserver.example,1433;DataBase=sms_azure;UID=test-user;PWD=test-password")
+        Environment.SetEnvironmentVariable("SMS_API_KEY", "test-api-key")
+        Environment.SetEnvironmentVariable("SMS_PROMO_API_KEY", "test-promo-api-key")
         SmsGateway.Start(New Uri(Environment.GetEnvironmentVariable("http_proxy")).Port)
         SqlServer.Start(1433)
     End Sub
@@ -23,7 +26,7 @@ Public Class JobsTests
     Public Sub SendsAnOtpAndLogsIt()
         Assert.Equal(2, sms.SMSURLTempID_OTP("9876543210", "Your OTP is 4321", "T-OTP-1", "SENDR1", "4321", "Your OTP is 4321", "Login", "Web"))
         Dim sent = SentWith("Your OTP is 4321").Single()
-        Assert.Equal({"alerts.prioritysms.com", "9876543210", "SENDR1", "T-OTP-1"}, {sent.Host, sent.To, sent.Sender, sent.TemplateID})
+        Assert.Equal({"alerts.prioritysms.com", "test-api-key", "9876543210", "SENDR1", "T-OTP-1"}, {sent.Host, sent.ApiKey, sent.To, sent.Sender, sent.TemplateID})
         Dim logged = LoggedFor("T-OTP-1")
         Assert.Equal("sp_Insert_OTP_LOG", logged.Procedure)
         Assert.Equal(New Object() {"9876543210", "4321", "Your OTP is 4321", "Login", "InstantSendSMSC-Web", "Success"},
@@ -42,7 +45,7 @@ Public Class JobsTests
     Public Sub SaveSMSLogCallsTheProcedureWithItsSevenValues()
         sms.SaveSMSLog("9123456780", "T-LOG-1", 5678, "OTP 5678", "Reset", "Batch", "Success")
         Dim logged = LoggedFor("T-LOG-1")
-        Assert.Equal({"sms_azure", "sp_Insert_OTP_LOG"}, {logged.Database, logged.Procedure})
+        Assert.Equal({"sms_azure", "test-user", "sp_Insert_OTP_LOG"}, {logged.Database, logged.User, logged.Procedure})
         Assert.Equal(New Object() {"9123456780", "T-LOG-1", 5678, "OTP 5678", "Reset", "Batch", "Success"}, logged.Parameters.Values.ToArray())
     End Sub
 
@@ -77,7 +80,17 @@ Public Class JobsTests
         Assert.Equal(2, status)
         Assert.Equal(1, boxes)
         Dim sent = SentWith("Promo offer").Single()
-        Assert.Equal({"promo.chandnas.com", "301992"}, {sent.Host, sent.Sender})
+        Assert.Equal({"promo.chandnas.com", "test-promo-api-key", "301992"}, {sent.Host, sent.ApiKey, sent.Sender})
+    End Sub
+
+    <Fact>
+    Public Sub APromoWithoutADesktopStillReportsTheSend()
+        Dim display = Environment.GetEnvironmentVariable("DISPLAY")
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing) ' WinForms starts afresh in a new domain, here with no display for the box
+        Dim domain = AppDomain.CreateDomain("No desktop", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        domain.DoCallBack(Sub() AppDomain.CurrentDomain.SetData("status", New InstantSendSMSC().SMSURLTempIDC_Promo("9000000004", "Promo without a desktop", "T-PRO-2")))
+        Environment.SetEnvironmentVariable("DISPLAY", display)
+        Assert.Equal(2, domain.GetData("status"))
     End Sub
 
     <Fact>
