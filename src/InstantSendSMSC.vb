@@ -51,7 +51,7 @@ Public Class InstantSendSMSC
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            If httpResponse.StatusDescription.ToString = CStr("OK") Then
+            If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
@@ -84,7 +84,7 @@ Public Class InstantSendSMSC
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            If httpResponse.StatusDescription.ToString = CStr("OK") Then
+            If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
@@ -112,7 +112,7 @@ Public Class InstantSendSMSC
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            If httpResponse.StatusDescription.ToString = CStr("OK") Then
+            If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
@@ -141,7 +141,7 @@ Public Class InstantSendSMSC
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             Try
-                MsgBox("Respnse:" & httpResponse.StatusDescription.ToString)
+                MsgBox("Respnse:" & httpResponse.StatusDescription)
             Catch ex As Exception
             End Try
             If New IO.StreamReader(httpResponse.GetResponseStream()).ReadToEnd().Contains("AWAITED-DLR") Then
@@ -172,7 +172,7 @@ Public Class InstantSendSMSC
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("VALDERIX")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            If httpResponse.StatusDescription.ToString = CStr("OK") Then
+            If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
@@ -200,7 +200,7 @@ Public Class InstantSendSMSC
             Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
             httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
-            If httpResponse.StatusDescription.ToString = CStr("OK") Then
+            If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
             Else
                 sendstatus = "1"
