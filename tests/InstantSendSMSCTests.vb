@@ -1,4 +1,4 @@
-Public Class JobsTests
+Public Class InstantSendSMSCTests
 
     Shared Sub New()
         Environment.SetEnvironmentVariable("SMS_CONN", "Server=sqlserver.example,1433;DataBase=sms_azure;UID=test-user;PWD=test-password")
