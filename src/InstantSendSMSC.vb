@@ -43,13 +43,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
             api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
@@ -76,13 +76,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
             api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode(SenderID)
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
@@ -104,13 +104,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
             api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
@@ -132,13 +132,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://promo.chandnas.com"
             api_key = Environment.GetEnvironmentVariable("SMS_PROMO_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("301992")
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("301992")
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             Try
                 MsgBox("Respnse:" & httpResponse.StatusDescription)
@@ -164,13 +164,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
             api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("VALDERIX")
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("VALDERIX")
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
@@ -192,13 +192,13 @@ Public Class InstantSendSMSC
         Dim sendstatus As String
         Dim httpRequest As System.Net.HttpWebRequest = Nothing
         Dim httpResponse As System.Net.HttpWebResponse = Nothing
-        Dim Strstatus As String = Nothing
+        Dim url As String = Nothing
         Try
             baseurl = "http://alerts.prioritysms.com"
             api_key = Environment.GetEnvironmentVariable("SMS_API_KEY")
             method = "sms"
-            Strstatus = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
-            httpRequest = DirectCast(HttpWebRequest.Create(Strstatus), HttpWebRequest)
+            url = baseurl & "/api/v4/?" & "api_key=" + HttpUtility.UrlEncode(api_key) & "&method=" + HttpUtility.UrlEncode("sms") & "&entity_id=" + HttpUtility.UrlEncode("<entity-id>") & "&template_id=" + HttpUtility.UrlEncode(TemplateID) & "&message=" + HttpUtility.UrlEncode(Msg) & "&to=" + HttpUtility.UrlEncode(MobNo) & "&sender=" + HttpUtility.UrlEncode("SYNEVAN")
+            httpRequest = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
             httpResponse = DirectCast(httpRequest.GetResponse(), HttpWebResponse)
             If httpResponse.StatusDescription = "OK" Then
                 sendstatus = "2"
